@@ -1,0 +1,79 @@
+Public Class UpdateMeTests
+
+    Private Messages As New List(Of String)
+
+    Private Function NewUpdater() As UpdateMe
+        Dim Updater As New UpdateMe
+        AddHandler Updater.onStartUpdate, Sub(ByRef nCount As String, nTitle As String) Messages.Add(nTitle)
+        Return Updater
+    End Function
+
+    Private Function NewFolder() As String
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(Folder & "\update")
+        Return Folder
+    End Function
+
+    Private Function UpdateList(ByVal ServerVersion As String, ByVal Files As String, ByVal Targets As String) As String
+        Return "<Root><Update><name>Wdic</name><version>" & ServerVersion & "</version><date>2026-12-23</date><note>note</note></Update>" &
+            "<Release><folder>file:///none/</folder><version>" & ServerVersion & "</version><files>" & Files & "</files><targets>" & Targets & "</targets></Release></Root>"
+    End Function
+
+    <Theory>
+    <InlineData("1.0.6.0", "Server Version Is Equal Newer Local Version.")>
+    <InlineData("1.0.5.0", "Server Version Is Not Newer Local Version.")>
+    Public Sub SubGetNewUpdateReportsNoNewerVersion(ByVal ServerVersion As String, ByVal Expected As String)
+        Dim Folder As String = NewFolder()
+        IO.File.WriteAllText(Folder & "\server.xml", UpdateList(ServerVersion, "a.txt", "a.txt"))
+        Dim Updater As UpdateMe = NewUpdater()
+        Updater.OnloneXMLFile = New Uri(Folder & "/server.xml").AbsoluteUri
+
+        Assert.True(Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", "1.0.6.0"))
+        Assert.Contains("Connected To Update Server", Messages)
+        Assert.Equal(Expected, Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub SubGetNewUpdateReportsUnreadableList()
+        Dim Folder As String = NewFolder()
+        Dim Updater As UpdateMe = NewUpdater()
+        Updater.OnloneXMLFile = New Uri(Folder & "/missing.xml").AbsoluteUri
+
+        Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", "1.0.6.0")
+        Assert.Contains("Could Not Connect To Update Server", Messages)
+        Assert.Equal("Main update file Server Error!", Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub SubRunUpdateInstallsFilesWithBackup()
+        Dim Folder As String = NewFolder()
+        IO.File.WriteAllText(Folder & "\update\Update.xml", UpdateList("1.0.7.0", "a.txt | b.txt", "a.txt | b.txt"))
+        For Each Name As String In {"a.txt", "b.txt"}
+            IO.File.WriteAllText(Folder & "\" & Name, "old " & Name)
+            IO.File.WriteAllText(Folder & "\update\" & Name, "new " & Name)
+        Next
+        Dim Updater As UpdateMe = NewUpdater()
+        Dim Completed As Boolean = False
+        AddHandler Updater.onCompleteUpdate, Sub(onok As Boolean) Completed = onok
+
+        Updater.SubRunUpdate(Folder, "Wdic", "Wdic")
+        Assert.True(Completed)
+        Dim Backup As String = IO.Directory.GetDirectories(Folder & "\Backup").Single()
+        For Each Name As String In {"a.txt", "b.txt"}
+            Assert.Equal("new " & Name, IO.File.ReadAllText(Folder & "\" & Name))
+            Assert.Equal("old " & Name, IO.File.ReadAllText(Backup & "\" & Name))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SubRunUpdateRefusesTargetOutsideFolder()
+        Dim Folder As String = NewFolder()
+        IO.File.WriteAllText(Folder & "\update\Update.xml", UpdateList("1.0.7.0", "a.txt", "..\outside.txt"))
+        IO.File.WriteAllText(Folder & "\update\a.txt", "new a.txt")
+
+        NewUpdater().SubRunUpdate(Folder, "Wdic", "Wdic")
+        Assert.Contains("Error : Invalid file path: ..\outside.txt", Messages)
+        Assert.False(IO.File.Exists(IO.Path.GetDirectoryName(Folder) & "\outside.txt"))
+    End Sub
+
+End Class
