@@ -61,9 +61,10 @@ Public Class UpdateMe
                         End If
 
                         
-                        If IO.File.Exists(AppLoca & "\update\" & arrLoc(nIndex)) Then
-                            If Not System.IO.Directory.Exists(nBackupDir) Then
-                                System.IO.Directory.CreateDirectory(nBackupDir)
+                        If IO.File.Exists(AppLoca & "\update\" & arrLoc(nIndex)) AndAlso IO.File.Exists(AppLoca & "\" & arrAction(nIndex)) Then
+                            Dim nBackupParent As String = System.IO.Directory.GetParent(nBackupDir & "\" & arrAction(nIndex)).ToString
+                            If Not System.IO.Directory.Exists(nBackupParent) Then
+                                System.IO.Directory.CreateDirectory(nBackupParent)
                             End If
                             System.IO.File.Copy(AppLoca & "\" & arrAction(nIndex), nBackupDir & "\" & arrAction(nIndex), True)
                             System.IO.File.Delete(AppLoca & "\" & arrAction(nIndex))

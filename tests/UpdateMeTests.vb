@@ -66,6 +66,22 @@ Public Class UpdateMeTests
     End Sub
 
     <Fact>
+    Public Sub SubRunUpdateInstallsNewFileAndFileInSubfolder()
+        Dim Folder As String = NewFolder()
+        IO.File.WriteAllText(Folder & "\update\Update.xml", UpdateList("1.0.7.0", "new.txt | b.txt", "added\new.txt | sub\b.txt"))
+        IO.Directory.CreateDirectory(Folder & "\sub")
+        IO.File.WriteAllText(Folder & "\sub\b.txt", "old b.txt")
+        IO.File.WriteAllText(Folder & "\update\b.txt", "new b.txt")
+        IO.File.WriteAllText(Folder & "\update\new.txt", "new new.txt")
+
+        NewUpdater().SubRunUpdate(Folder, "Wdic", "Wdic")
+        Assert.Equal("new new.txt", IO.File.ReadAllText(Folder & "\added\new.txt"))
+        Assert.Equal("new b.txt", IO.File.ReadAllText(Folder & "\sub\b.txt"))
+        Dim Backup As String = IO.Directory.GetDirectories(Folder & "\Backup").Single()
+        Assert.Equal("old b.txt", IO.File.ReadAllText(Backup & "\sub\b.txt"))
+    End Sub
+
+    <Fact>
     Public Sub SubRunUpdateRefusesTargetOutsideFolder()
         Dim Folder As String = NewFolder()
         IO.File.WriteAllText(Folder & "\update\Update.xml", UpdateList("1.0.7.0", "a.txt", "..\outside.txt"))
