@@ -273,9 +273,9 @@ Public Class UpdateMe
     Public Sub Downloadwithprogress()
         RaiseEvent onStartUpdate(25, "System: Download progress start " & UBound(fileArr) & " files")
         Dim UBfile As Integer = UBound(fileArr)
-        If UBfile < df Then
+        If UBfile + 1 < df Then
             RaiseEvent onStartUpdate(25, "System: Download stop by user")
-        ElseIf UBfile = df Then
+        ElseIf UBfile + 1 = df Then
             ' complete
             RaiseEvent onStartUpdate(25, "System: Download Complete")
             Try
@@ -327,7 +327,7 @@ Public Class UpdateMe
 
         Try
 
-            df = UBound(fileArr)
+            df = UBound(fileArr) + 2
         Catch ex As Exception
         End Try
 

@@ -92,4 +92,53 @@ Public Class UpdateMeTests
         Assert.False(IO.File.Exists(IO.Path.GetDirectoryName(Folder) & "\outside.txt"))
     End Sub
 
+    Private Sub Download(ByVal Updater As UpdateMe, ByVal Files As String, ByVal StopAtOnce As Boolean)
+        Dim Server As String = NewFolder() & "\update"
+        For Each Name As String In Split(Files, " | ")
+            IO.File.WriteAllText(Server & "\" & Name, "content of " & Name)
+        Next
+        IO.File.WriteAllText(Server & "\Update.xml", UpdateList("1.0.7.0", Files, Files).Replace("file:///none/", New Uri(Server & "/").AbsoluteUri))
+        Dim Ended As New Threading.ManualResetEvent(False)
+        AddHandler Updater.onStartUpdate, Sub(ByRef nCount As String, nTitle As String)
+                                              If {"System: Download Complete", "System: Download stop by user"}.Contains(nTitle) OrElse nTitle.StartsWith("System: now downloading error") Then Ended.Set()
+                                          End Sub
+        Updater.Downloadfiles(Server & "\Update.xml")
+        If StopAtOnce Then Updater.client_DownloadStop()
+        Assert.True(Ended.WaitOne(20000))
+        Threading.Thread.Sleep(1000)
+        For Each Started As Process In Process.GetProcesses()
+            Dim CommandLine As String = "/proc/" & Started.Id & "/cmdline"
+            If IO.File.Exists(CommandLine) AndAlso IO.File.ReadAllText(CommandLine).Contains("UpDatePro.exe") Then Started.Kill()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DownloadfilesFetchesEveryFile()
+        Dim Home As String = IO.Path.GetDirectoryName(GetType(UpdateMe).Assembly.Location)
+        Dim Updater As UpdateMe = NewUpdater()
+        Dim Progress As New List(Of String)
+        AddHandler Updater.onDownloadFile, Sub(nprog As Integer, nfile As String) Progress.Add(nfile)
+
+        Download(Updater, "d1.txt | d2.txt", False)
+        Assert.Equal("System: Download Complete", Messages.Last())
+        For Each Name As String In {"d1.txt", "d2.txt"}
+            Assert.Equal("content of " & Name, IO.File.ReadAllText(Home & "\update\" & Name))
+            Assert.Contains("File : " & Name & ", Size : " & Updater.GetFormatedSize(("content of " & Name).Length), Progress.Last(Function(Line) Line.Contains(Name)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DownloadfilesRefusesFileOutsideUpdateFolder()
+        Download(NewUpdater(), "..\outside.txt", False)
+        Assert.Contains("System: now downloading error ..\outside.txt in 0 on 0", Messages)
+        Assert.False(IO.File.Exists(IO.Path.GetDirectoryName(GetType(UpdateMe).Assembly.Location) & "\outside.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadStopEndsWithoutHandOver()
+        Download(NewUpdater(), "s1.txt | s2.txt", True)
+        Assert.Equal("System: Download stop by user", Messages.Last())
+        Assert.DoesNotContain("System: Download Complete", Messages)
+    End Sub
+
 End Class
