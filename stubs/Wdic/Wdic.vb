@@ -3,8 +3,6 @@
 ' Wdic.exe with no arguments, as UpDatePro starts it again: only says that it started.
 Module Wdic
 
-    Private StopAtOnce As Boolean
-
     Sub Main(ByVal Args As String())
         Console.WriteLine("Wdic started")
         If Args.Length >= 2 Then CheckForUpdate(Args)
@@ -13,7 +11,7 @@ Module Wdic
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
     Private Sub CheckForUpdate(ByVal Args As String())
         Dim Updater As New updater.UpdateMe With {.OnloneXMLFile = Args(0)}
-        StopAtOnce = Args.Length > 2 AndAlso Args(2) = "stop"
+        Dim StopAtOnce As Boolean = Args.Length > 2 AndAlso Args(2) = "stop"
         AddHandler Updater.onDownloadFile, Sub(nprog As Integer, nfile As String)
                                                Console.WriteLine(nprog & "% " & nfile)
                                                If StopAtOnce Then Updater.client_DownloadStop()
