@@ -165,14 +165,14 @@ Public Class UpdateMe
 
             Try
                 RaiseEvent onStartUpdate(15, "Searching For Updates")
-                Select Case nNewestVersion
-                    Case AppVer
+                Select Case New Version(nNewestVersion)
+                    Case New Version(AppVer)
                         RaiseEvent onStartUpdate(25, "Server Version Is Equal Newer Local Version.")
                         Return True
-                    Case Is < AppVer
+                    Case Is < New Version(AppVer)
                         RaiseEvent onStartUpdate(25, "Server Version Is Not Newer Local Version.")
                         Return True
-                    Case Is > AppVer
+                    Case Is > New Version(AppVer)
                         Dim DialogResult As Microsoft.VisualBasic.MsgBoxResult = Nothing
                         DialogResult = MsgBox("ALVODOR Dictionary " & nNewestVersion & " New Version Available Update now?", MsgBoxStyle.OkCancel, "Update Pro")
                         If DialogResult = MsgBoxResult.Ok Then
@@ -193,7 +193,7 @@ Public Class UpdateMe
                 RaiseEvent onStartUpdate(25, "try Find main update file...")
                 Dim newAppLoca As String = " "
                 newAppLoca = System.IO.Directory.GetParent(AppLoca).ToString
-                SubGetNewUpdate(OnloneXMLFile, newAppLoca, AppName, AppVer)
+                Return SubGetNewUpdate(newAppLoca & "\Update.xml", newAppLoca, AppName, AppVer)
 
             Catch ex As Exception
                 RaiseEvent onStartUpdate(25, "Main update file Server Error!")
@@ -316,9 +316,13 @@ Public Class UpdateMe
         End If
     End Sub
 
-    Public Sub client_DownloadCompleted()
+    Public Sub client_DownloadCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            RaiseEvent onStartUpdate(25, "System: now downloading error " & ndownload & " in " & UBound(fileArr) & " on " & df)
+            Exit Sub
+        End If
         df += 1
-        ' if download complete successfully, start downloading the next file in the array
+        ' download completed successfully, start downloading the next file in the array
         Downloadwithprogress()
 
 

@@ -20,15 +20,16 @@ Public Class UpdateMeTests
     End Function
 
     <Theory>
-    <InlineData("1.0.6.0", "Server Version Is Equal Newer Local Version.")>
-    <InlineData("1.0.5.0", "Server Version Is Not Newer Local Version.")>
-    Public Sub SubGetNewUpdateReportsNoNewerVersion(ByVal ServerVersion As String, ByVal Expected As String)
+    <InlineData("1.0.6.0", "1.0.6.0", "Server Version Is Equal Newer Local Version.")>
+    <InlineData("1.0.5.0", "1.0.6.0", "Server Version Is Not Newer Local Version.")>
+    <InlineData("1.0.9.0", "1.0.10.0", "Server Version Is Not Newer Local Version.")>
+    Public Sub SubGetNewUpdateReportsNoNewerVersion(ByVal ServerVersion As String, ByVal LocalVersion As String, ByVal Expected As String)
         Dim Folder As String = NewFolder()
         IO.File.WriteAllText(Folder & "\server.xml", UpdateList(ServerVersion, "a.txt", "a.txt"))
         Dim Updater As UpdateMe = NewUpdater()
         Updater.OnloneXMLFile = New Uri(Folder & "/server.xml").AbsoluteUri
 
-        Assert.True(Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", "1.0.6.0"))
+        Assert.True(Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", LocalVersion))
         Assert.Contains("Connected To Update Server", Messages)
         Assert.Equal(Expected, Messages.Last())
     End Sub
@@ -39,7 +40,7 @@ Public Class UpdateMeTests
         Dim Updater As UpdateMe = NewUpdater()
         Updater.OnloneXMLFile = New Uri(Folder & "/missing.xml").AbsoluteUri
 
-        Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", "1.0.6.0")
+        Assert.True(Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", "1.0.6.0"))
         Assert.Contains("Could Not Connect To Update Server", Messages)
         Assert.Equal("Main update file Server Error!", Messages.Last())
     End Sub
@@ -92,10 +93,10 @@ Public Class UpdateMeTests
         Assert.False(IO.File.Exists(IO.Path.GetDirectoryName(Folder) & "\outside.txt"))
     End Sub
 
-    Private Sub Download(ByVal Updater As UpdateMe, ByVal Files As String, ByVal StopAtOnce As Boolean)
+    Private Sub Download(ByVal Updater As UpdateMe, ByVal Files As String, ByVal StopAtOnce As Boolean, Optional ByVal Missing As String = "")
         Dim Server As String = NewFolder() & "\update"
         For Each Name As String In Split(Files, " | ")
-            IO.File.WriteAllText(Server & "\" & Name, "content of " & Name)
+            If Name <> Missing Then IO.File.WriteAllText(Server & "\" & Name, "content of " & Name)
         Next
         IO.File.WriteAllText(Server & "\Update.xml", UpdateList("1.0.7.0", Files, Files).Replace("file:///none/", New Uri(Server & "/").AbsoluteUri))
         Dim Ended As New Threading.ManualResetEvent(False)
@@ -132,6 +133,13 @@ Public Class UpdateMeTests
         Download(NewUpdater(), "..\outside.txt", False)
         Assert.Contains("System: now downloading error ..\outside.txt in 0 on 0", Messages)
         Assert.False(IO.File.Exists(IO.Path.GetDirectoryName(GetType(UpdateMe).Assembly.Location) & "\outside.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadfilesStopsAtFailedFile()
+        Download(NewUpdater(), "m1.txt | m2.txt", False, "m1.txt")
+        Assert.Equal("System: now downloading error m1.txt in 1 on 0", Messages.Last())
+        Assert.DoesNotContain("System: now downloading m2.txt in 1 on 1", Messages)
     End Sub
 
     <Fact>

@@ -18,7 +18,7 @@ Module Wdic
                                            End Sub
         AddHandler Updater.onStartUpdate, Sub(ByRef nCount As String, nTitle As String)
                                               Console.WriteLine(nCount & " " & nTitle)
-                                              If nTitle = "System: Download stop by user" Then Application.Exit()
+                                              If nTitle = "System: Download stop by user" OrElse nTitle.StartsWith("System: now downloading error") Then Application.Exit()
                                           End Sub
         Dim Folder As String = My.Application.Info.DirectoryPath
         Dim Result As Boolean = Updater.SubGetNewUpdate(Folder & "\Update.xml", Folder, "Wdic", Args(1))
