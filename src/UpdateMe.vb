@@ -339,12 +339,12 @@ Public Class UpdateMe
 
     Private Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
 
-        Dim totalBytes As Double = Double.Parse(e.BytesReceived.ToString())
+        Dim totalBytes As Double = e.BytesReceived
         Dim ftotBytes As String = ""
-        Dim totalBytesToReceive As Double = Double.Parse(e.TotalBytesToReceive.ToString())
+        Dim totalBytesToReceive As Double = e.TotalBytesToReceive
         Dim percentage As Double = totalBytes / totalBytesToReceive * 100
         ftotBytes = GetFormatedSize(New Decimal(totalBytesToReceive), 3)
-        RaiseEvent onDownloadFile(Int32.Parse(Math.Truncate(percentage).ToString()), "File : " & ndownload & ", Size : " & ftotBytes & " - " & UBound(fileArr))
+        RaiseEvent onDownloadFile(CInt(Math.Truncate(percentage)), "File : " & ndownload & ", Size : " & ftotBytes & " - " & UBound(fileArr))
     End Sub
 
 
