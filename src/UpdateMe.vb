@@ -206,19 +206,14 @@ Public Class UpdateMe
     End Function
 
     Public Sub Downloadfiles(ByVal xmlUpdateFile As String)
-        Dim sWinPath As String = My.Application.Info.DirectoryPath
         RaiseEvent onStartUpdate(25, "Downloading Newer Version.")
         Dim nfsUpdate As FileStream = Nothing
         nfsUpdate = New FileStream(xmlUpdateFile, IO.FileMode.Open, IO.FileAccess.Read)
         Dim nxmlUpdate As New Xml.XmlDataDocument
         Dim nxmlnodes As Xml.XmlNodeList = Nothing
-        Dim i As Integer
-        Dim nAllCount As Integer
         nxmlUpdate.Load(nfsUpdate)
         nxmlnodes = nxmlUpdate.GetElementsByTagName("Release")
         RaiseEvent onStartUpdate(25, nxmlnodes.Count & " total file updating...")
-        nAllCount = nxmlnodes.Count - 1
-        i = 0
         RaiseEvent onStartUpdate(25, "step 2.0")
 
         XFolder = nxmlnodes(0).ChildNodes.Item(0).InnerText.Trim()
