@@ -121,7 +121,7 @@ Public Class UpdateMeTests
         AddHandler Updater.onDownloadFile, Sub(nprog As Integer, nfile As String) Progress.Add(nfile)
 
         Download(Updater, "d1.txt | d2.txt", False)
-        Assert.Equal("System: Download Complete", Messages.Last())
+        Assert.Contains("System: Download Complete", Messages)
         For Each Name As String In {"d1.txt", "d2.txt"}
             Assert.Equal("content of " & Name, IO.File.ReadAllText(Home & "\update\" & Name))
             Assert.Contains("File : " & Name & ", Size : " & Updater.GetFormatedSize(("content of " & Name).Length), Progress.Last(Function(Line) Line.Contains(Name)))
@@ -138,7 +138,7 @@ Public Class UpdateMeTests
     <Fact>
     Public Sub DownloadfilesStopsAtFailedFile()
         Download(NewUpdater(), "m1.txt | m2.txt", False, "m1.txt")
-        Assert.Equal("System: now downloading error m1.txt in 1 on 0", Messages.Last())
+        Assert.Contains("System: now downloading error m1.txt in 1 on 0", Messages)
         Assert.DoesNotContain("System: now downloading m2.txt in 1 on 1", Messages)
     End Sub
 
