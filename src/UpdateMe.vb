@@ -264,13 +264,13 @@ Public Class UpdateMe
     Private XFilesName As String = ""
     Private XFilesLocation As String = ""
 
-    Private df As Integer = 0
+    Private fileIndex As Integer = 0
     Public Sub Downloadwithprogress()
         RaiseEvent onStartUpdate(25, "System: Download progress start " & UBound(fileArr) & " files")
         Dim UBfile As Integer = UBound(fileArr)
-        If UBfile + 1 < df Then
+        If UBfile + 1 < fileIndex Then
             RaiseEvent onStartUpdate(25, "System: Download stop by user")
-        ElseIf UBfile + 1 = df Then
+        ElseIf UBfile + 1 = fileIndex Then
             ' complete
             RaiseEvent onStartUpdate(25, "System: Download Complete")
             Try
@@ -287,24 +287,24 @@ Public Class UpdateMe
 
         Else
 
-            ndownload = fileArr(df)
+            ndownload = fileArr(fileIndex)
             ' then try to download it
             Dim client As New WebClient()
             AddHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
             AddHandler client.DownloadFileCompleted, AddressOf client_DownloadCompleted
-            RaiseEvent onStartUpdate(25, "System: now downloading " & ndownload & " in " & UBfile & " on " & df)
+            RaiseEvent onStartUpdate(25, "System: now downloading " & ndownload & " in " & UBfile & " on " & fileIndex)
             Try
-                If Not IsInsideFolder(My.Application.Info.DirectoryPath & "\update", fileArr(df)) Then
-                    Throw New IOException("Invalid file path: " & fileArr(df))
+                If Not IsInsideFolder(My.Application.Info.DirectoryPath & "\update", fileArr(fileIndex)) Then
+                    Throw New IOException("Invalid file path: " & fileArr(fileIndex))
                 End If
                 Dim nNewDir As String = " "
-                nNewDir = System.IO.Directory.GetParent(My.Application.Info.DirectoryPath & "\update\" & fileArr(df)).ToString
+                nNewDir = System.IO.Directory.GetParent(My.Application.Info.DirectoryPath & "\update\" & fileArr(fileIndex)).ToString
                 If Not System.IO.Directory.Exists(nNewDir) Then
                     System.IO.Directory.CreateDirectory(nNewDir)
                 End If
-                client.DownloadFileAsync(New Uri(XFolder & fileArr(df)), My.Application.Info.DirectoryPath & "\update\" & fileArr(df))
+                client.DownloadFileAsync(New Uri(XFolder & fileArr(fileIndex)), My.Application.Info.DirectoryPath & "\update\" & fileArr(fileIndex))
             Catch ex As Exception
-                RaiseEvent onStartUpdate(25, "System: now downloading error " & ndownload & " in " & UBfile & " on " & df)
+                RaiseEvent onStartUpdate(25, "System: now downloading error " & ndownload & " in " & UBfile & " on " & fileIndex)
             End Try
 
 
@@ -313,10 +313,10 @@ Public Class UpdateMe
 
     Public Sub client_DownloadCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
         If e.Error IsNot Nothing OrElse e.Cancelled Then
-            RaiseEvent onStartUpdate(25, "System: now downloading error " & ndownload & " in " & UBound(fileArr) & " on " & df)
+            RaiseEvent onStartUpdate(25, "System: now downloading error " & ndownload & " in " & UBound(fileArr) & " on " & fileIndex)
             Exit Sub
         End If
-        df += 1
+        fileIndex += 1
         ' download completed successfully, start downloading the next file in the array
         Downloadwithprogress()
 
@@ -326,7 +326,7 @@ Public Class UpdateMe
 
         Try
 
-            df = UBound(fileArr) + 2
+            fileIndex = UBound(fileArr) + 2
         Catch ex As Exception
         End Try
 
